@@ -39,10 +39,7 @@ Namespace Provider
     End Property
 
     ' Every connection opens the file for reading and writing, so the mode is only kept.
-    Public Property OpenMode As VistaDBDatabaseOpenMode
-      Get
-        Return [Enum].Parse(GetType(VistaDBDatabaseOpenMode), Text("Open Mode"))
-      End Get
+    Public WriteOnly Property OpenMode As VistaDBDatabaseOpenMode
       Set(ByVal value As VistaDBDatabaseOpenMode)
         Item("Open Mode") = value.ToString
       End Set
