@@ -666,9 +666,12 @@ Public Class BpStrings
       If Not (poValue Is Nothing) Then
         Dim lValue As String = poValue.ToString()
         If IsNumeric(lValue) Then
-          ' With the default separator "." every point is removed here, so "1.234,50" becomes
-          ' "1234,50" and the comma is left for CDec under the current culture.
-          lValue = lValue.Replace(VistaDbCurThousandSep, "")
+          ' When there is a comma, the thousands separator is removed, so "1.234,50" becomes
+          ' "1234,50" and the comma is left for CDec under the current culture. Without a comma,
+          ' a point is the decimal point, e.g. "12.50" gives 12.5.
+          If (lValue.Contains(",") = True) Then
+            lValue = lValue.Replace(VistaDbCurThousandSep, "")
+          End If
           Dim lHasComma As Boolean = lValue.Contains(",")
           Dim lHasPoint As Boolean = lValue.Contains(".")
           If (lHasComma = True) Then

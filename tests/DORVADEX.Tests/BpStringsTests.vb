@@ -93,6 +93,7 @@ Public Class BpStringsTests
     Assert.Equal(0, VistaDbRead(SelectValue, lFile, DbValueConvertAsEnum.AsInteger))
     Dim lCases As Object(,) = {
       {"42", DbValueConvertAsEnum.AsInteger, 42},
+      {"12.50", DbValueConvertAsEnum.AsDecimal, 12.5D},
       {"ab  ", DbValueConvertAsEnum.AsString, "ab"},
       {"True", DbValueConvertAsEnum.AsString, "1"},
       {"falso", DbValueConvertAsEnum.AsString, "0"},
