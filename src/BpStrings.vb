@@ -356,9 +356,10 @@ Public Class BpStrings
   Public Shared Function VistaDbReaderOpen(ByRef poReaderReturn As VistaDbDataReader, ByVal psSql As String, ByVal psDatabaseFile As String, Optional pbIfEmptyReturn As Boolean = False) As Boolean
     Dim lConnectString As String = VistaDbConnect(psDatabaseFile)
     Dim lReturn As Boolean = True
+    Dim lConnection As VistaDbConnection = Nothing
     If lReturn = True Then
       Try
-        Dim lConnection = New VistaDbConnection(lConnectString)
+        lConnection = New VistaDbConnection(lConnectString)
         lConnection.Open()
         Dim lCommand = New VistaDbCommand(psSql, lConnection)
         poReaderReturn = lCommand.ExecuteReader(CommandBehavior.CloseConnection)
@@ -367,6 +368,9 @@ Public Class BpStrings
         End If
       Catch ex As Exception
         lReturn = False
+        If IsNothing(lConnection) = False Then
+          lConnection.Close()
+        End If
         Call VistaDbMessage("VistaDbReaderOpen", MsgBoxStyle.Exclamation, ex.Message)
       End Try
     End If
@@ -444,7 +448,10 @@ Public Class BpStrings
       Try
         lConnection.Open()
         lCommand = New VistaDB.Provider.VistaDBCommand(psSql, lConnection)
-        lBuffer = lCommand.ExecuteScalar
+        Dim lValue As Object = lCommand.ExecuteScalar
+        If IsDBNull(lValue) = False Then
+          lBuffer = lValue
+        End If
         ' An empty or missing value gives Nothing rather than an empty stream. The text is stored
         ' as UTF-8 bytes.
         If Len(lBuffer) Then
