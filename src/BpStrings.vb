@@ -353,15 +353,15 @@ Public Class BpStrings
   ''' open. With pbIfEmptyReturn False, an empty result returns False; with True, it returns True
   ''' even when there are no rows.
   ''' </summary>
-  Public Shared Function VistaDbReaderOpen(ByRef poReaderReturn As VistaDbDataReader, ByVal psSql As String, ByVal psDatabaseFile As String, Optional pbIfEmptyReturn As Boolean = False) As Boolean
+  Public Shared Function VistaDbReaderOpen(ByRef poReaderReturn As VistaDBDataReader, ByVal psSql As String, ByVal psDatabaseFile As String, Optional pbIfEmptyReturn As Boolean = False) As Boolean
     Dim lConnectString As String = VistaDbConnect(psDatabaseFile)
     Dim lReturn As Boolean = True
-    Dim lConnection As VistaDbConnection = Nothing
+    Dim lConnection As VistaDBConnection = Nothing
     If lReturn = True Then
       Try
-        lConnection = New VistaDbConnection(lConnectString)
+        lConnection = New VistaDBConnection(lConnectString)
         lConnection.Open()
-        Dim lCommand = New VistaDbCommand(psSql, lConnection)
+        Dim lCommand = New VistaDBCommand(psSql, lConnection)
         poReaderReturn = lCommand.ExecuteReader(CommandBehavior.CloseConnection)
         If pbIfEmptyReturn = False Then
           lReturn = poReaderReturn.HasRows
@@ -380,7 +380,7 @@ Public Class BpStrings
   ''' <summary>
   ''' ByRef lets the caller's variable be cleared; a second call does nothing.
   ''' </summary>
-  Public Shared Sub VistaDbReaderClose(ByRef poReader As VistaDbDataReader)
+  Public Shared Sub VistaDbReaderClose(ByRef poReader As VistaDBDataReader)
     If IsNothing(poReader) = False Then
       If poReader.IsClosed = False Then
         poReader.Close()
@@ -547,7 +547,7 @@ Public Class BpStrings
          & " Where typeid = 3" _
          & " and foreignReference = " & lObjectID.ToString
 
-    Dim lDbReader As VistaDbDataReader = Nothing
+    Dim lDbReader As VistaDBDataReader = Nothing
 
     If VistaDbReaderOpen(lDbReader, lSql, psDatabaseFile) = True Then
 
@@ -742,14 +742,14 @@ Public Class BpStrings
   End Function
 
   Private Shared Function VistaDbMessage(ByVal psTitle As String _
-                                 , ByVal PeStyle As MsgBoxStyle _
+                                 , ByVal peStyle As MsgBoxStyle _
                                  , ByVal ParamArray psMsgTokens() As String) As MsgBoxResult
     ' "|" in any token becomes a line break. The result is returned so OK/Cancel can be checked.
     Dim lMsg As String = String.Concat(psMsgTokens).Replace("|", vbCrLf)
     If Len(psTitle) = 0 Then
       psTitle = "Informazione"
     End If
-    Return MsgBox(lMsg, PeStyle, psTitle)
+    Return MsgBox(lMsg, peStyle, psTitle)
   End Function
 
 End Class
