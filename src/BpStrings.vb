@@ -158,7 +158,7 @@ Public Class BpStrings
       lKeyValue = CInt(peItem).ToString
       lSql = "Select ItemValue From [Setup] Where ItemID = " & lKeyValue
       ' A missing setup file returns "" without opening any database.
-      lValue = CType(VistaDbRead(lSql, psSetupVDB, BpStrings.DbValueConvertAsEnum.AsString), String)
+      lValue = VistaDbRead(lSql, psSetupVDB, BpStrings.DbValueConvertAsEnum.AsString)
     End If
 
     'ritorno
@@ -175,7 +175,7 @@ Public Class BpStrings
     Dim lSql As String = "Select ItemID From [Setup] Where ItemID = " & lKeyValue
 
     ' AsInteger turns a missing row into 0, so 0 means "insert". No setup item uses ItemID 0.
-    Dim lKeyCheck As Integer = CType(VistaDbRead(lSql, psSetupVDB, BpStrings.DbValueConvertAsEnum.AsInteger), Integer)
+    Dim lKeyCheck As Integer = VistaDbRead(lSql, psSetupVDB, BpStrings.DbValueConvertAsEnum.AsInteger)
 
     If lKeyCheck = 0 Then
       lSql = "Insert [Setup](ItemID, ItemValue) VALUES(" & lKeyValue & ",'" & lText & "')"
