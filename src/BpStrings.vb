@@ -245,7 +245,6 @@ Public Class BpStrings
   Public Shared Function VistaDbOpen(ByVal psDatabaseFile As String) As Boolean
 
     Dim lConnectString As String = VistaDbConnect(psDatabaseFile)
-    Dim lCheckDb As String = ""
     Dim lReturn As Boolean = True
     Dim lCommand As VistaDB.Provider.VistaDBCommand = Nothing
 
@@ -257,8 +256,7 @@ Public Class BpStrings
         lCommand.ExecuteScalar()
       Catch ex As Exception
         lReturn = False
-        lCheckDb = ex.Message
-        Call VistaDbMessage("VistaDbOpen", MsgBoxStyle.Exclamation, lCheckDb)
+        Call VistaDbMessage("VistaDbOpen", MsgBoxStyle.Exclamation, ex.Message)
       Finally
         If IsNothing(lCommand) = False Then
           lCommand.Dispose()
